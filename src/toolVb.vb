@@ -229,9 +229,9 @@ Public Class toolVb
         End If
 
         Dim hwnd As IntPtr
-        ' Pieces are joined with single spaces and no quoting, so "a.7z" and "C:\out" give "x a.7z
-        ' -oC:\out".
-        Dim szCmdLine As String = "x " + zip + " -o" + target
+        ' Both paths are quoted, so "a b.7z" and "C:\out" give "x "a b.7z" -o"C:\out"" and a space
+        ' does not split a path.
+        Dim szCmdLine As String = "x """ + zip + """ -o""" + target + """"
 
         ' hwnd was never assigned, so IntPtr.Zero is passed and no owner window is given; the
         ' buffer capacity, 500 here, is passed as dwSize to state how many characters may be

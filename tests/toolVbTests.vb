@@ -37,20 +37,21 @@ Public Class toolVbTests
 
     <Fact>
     Public Sub Z7MeltExtractsEveryFileIntoTheFolder()
-        Dim work = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        ' The space in the paths must not split them on 7-Zip's command line.
+        Dim work = Path.Combine(Path.GetTempPath(), "night " & Guid.NewGuid().ToString())
         Directory.CreateDirectory(Path.Combine(work, "in", "sub"))
         File.WriteAllText(Path.Combine(work, "in", "a.txt"), "first")
         File.WriteAllText(Path.Combine(work, "in", "sub", "b.txt"), "second")
         Dim zip = Path.Combine(work, "t.7z")
-        Dim pack = New ProcessStartInfo("7zz", "a " & zip & " a.txt sub") With {
+        Dim pack = New ProcessStartInfo("7zz", "a """ & zip & """ a.txt sub") With {
             .WorkingDirectory = Path.Combine(work, "in"), .UseShellExecute = False, .RedirectStandardOutput = True}
         Process.Start(pack).WaitForExit()
 
-        Dim output = tool.Z7Melt(zip, Path.Combine(work, "out"))
+        Dim output = tool.Z7Melt(zip, Path.Combine(work, "out dir"))
 
         Assert.Contains("Extracting archive: " & zip, output)
-        Assert.Equal("first", File.ReadAllText(Path.Combine(work, "out", "a.txt")))
-        Assert.Equal("second", File.ReadAllText(Path.Combine(work, "out", "sub", "b.txt")))
+        Assert.Equal("first", File.ReadAllText(Path.Combine(work, "out dir", "a.txt")))
+        Assert.Equal("second", File.ReadAllText(Path.Combine(work, "out dir", "sub", "b.txt")))
     End Sub
 
     <Fact>
