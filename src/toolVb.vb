@@ -35,7 +35,7 @@ Public Class toolVb
         ''' アーカイブ圧縮のためのメソッドが格納されたDLLファイルをロードする
         ''' </summary>
         ''' <param name="lpDllName">DLLのファイル名を渡す</param>
-        Private Declare Ansi Function LoadLibrary Lib "Kernel32.dll" Alias "LoadLibrary" (ByVal lpDllName As String) As IntPtr
+        Private Declare Ansi Function LoadLibrary Lib "Kernel32.dll" (ByVal lpDllName As String) As IntPtr
 
         Private Declare Auto Function FreeLibrary Lib "Kernel32.dll" (
                                                     ByVal hModule As IntPtr
@@ -46,14 +46,14 @@ Public Class toolVb
         ''' </summary>
         ''' <param name="hModule">LoadLibraryでロードしたモジュールポインタ</param>
         ''' <param name="lpProcName">取得する関数名</param>
-        Private Declare Ansi Function GetProcAddress Lib "Kernel32.dll" Alias "GetProcAddress" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
+        Private Declare Ansi Function GetProcAddress Lib "Kernel32.dll" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
 
         ''' <summary>
         ''' FILETIME and SYSTEMTIME are classes, so they are passed by reference and the In/Out
         ''' attributes copy the native results back into the same objects.
         ''' </summary>
-        Private Declare Ansi Function DosDateTimeToFileTime Lib "Kernel32.dll" Alias "DosDateTimeToFileTime" (ByVal wFatDate As Short, ByVal wFatTime As Short, <[In], Out> ByVal lpFileTime As FILETIME) As Boolean
-        Private Declare Ansi Function FileTimeToSystemTime Lib "Kernel32.dll" Alias "FileTimeToSystemTime" (<[In], Out> ByVal lpFileTime As FILETIME, <[In], Out> ByVal lpSystemTime As SYSTEMTIME) As Boolean
+        Private Declare Ansi Function DosDateTimeToFileTime Lib "Kernel32.dll" (ByVal wFatDate As Short, ByVal wFatTime As Short, <[In], Out> ByVal lpFileTime As FILETIME) As Boolean
+        Private Declare Ansi Function FileTimeToSystemTime Lib "Kernel32.dll" (<[In], Out> ByVal lpFileTime As FILETIME, <[In], Out> ByVal lpSystemTime As SYSTEMTIME) As Boolean
 
         <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
         Public Class FILETIME
