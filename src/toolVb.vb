@@ -55,7 +55,7 @@ Public Class toolVb
         Private Declare Ansi Function DosDateTimeToFileTime Lib "Kernel32.dll" (ByVal wFatDate As Short, ByVal wFatTime As Short, <[In], Out> ByVal lpFileTime As FILETIME) As Boolean
         Private Declare Ansi Function FileTimeToSystemTime Lib "Kernel32.dll" (<[In], Out> ByVal lpFileTime As FILETIME, <[In], Out> ByVal lpSystemTime As SYSTEMTIME) As Boolean
 
-        <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
+        <StructLayout(LayoutKind.Sequential)>
         Public Class FILETIME
             Public dwLowDateTime As Integer
             Public dwHighDateTime As Integer
@@ -77,7 +77,7 @@ Public Class toolVb
         Public CloseArchive As SevenZipCloseArchive
 
 
-        <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
+        <StructLayout(LayoutKind.Sequential)>
         Public Class SYSTEMTIME
             Public wYear As Short
             Public wMonth As Short
@@ -93,7 +93,7 @@ Public Class toolVb
         ''' Sequential layout maps these fields in declared order, so field order and the SizeConst
         ''' lengths (513, 3, 8, 8) must not change or later fields shift.
         ''' </summary>
-        <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
+        <StructLayout(LayoutKind.Sequential)>
         Public Class INDIVIDUALINFO
             Public dwOriginalSize As Integer
             Public dwCompressedSize As Integer
@@ -103,10 +103,10 @@ Public Class toolVb
             Public wRatio As Short
             Public wDate As Short
             Public wTime As Short
-            <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=513)> Public szFileName As String
-            <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=3)> Public dummy1 As String
-            <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=8)> Public szAttribute As String
-            <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=8)> Public szMode As String
+            <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=513)> Public szFileName As String
+            <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=3)> Public dummy1 As String
+            <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=8)> Public szAttribute As String
+            <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=8)> Public szMode As String
         End Class
 
 
@@ -220,7 +220,7 @@ Public Class toolVb
         ' extraction.
         Dim SevenZip As New SevenZip()
 
-        Dim buf As New System.Text.StringBuilder(500)
+        Dim buf As New StringBuilder(500)
 
         ' When loading fails, a fixed message is returned in place of tool output, so callers
         ' cannot tell the two apart by type.
